@@ -3,7 +3,8 @@
 ''' database; every test starts from empty tables.
 ''' </summary>
 Public Class ReportTests
-    Private Shared ReadOnly Root As String = FindRoot()
+    Private Shared ReadOnly ConnectionString As String = XDocument.Load(IO.Path.Combine(FindRoot(), "src", "web.config"))...<add>.
+        First(Function(a) a.@name = "POS").@connectionString
     Private Shared ReadOnly PageUrl As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "8080") & "/Reports/Report_Promotions.aspx"
     Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.UseCookies = True})
     Private Shared ReadOnly NextYear As Integer = Now.Year + 1
@@ -17,9 +18,7 @@ Public Class ReportTests
     End Function
 
     Private Shared Sub Exec(sql As String, ParamArray values() As Object)
-        Dim config = XDocument.Load(IO.Path.Combine(Root, "src", "web.config"))
-        Dim cnnString = config...<add>.First(Function(a) a.@name = "POS").@connectionString
-        Using cnn As New MySqlConnection(cnnString), cmd As New MySqlCommand(sql, cnn)
+        Using cnn As New MySqlConnection(ConnectionString), cmd As New MySqlCommand(sql, cnn)
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
@@ -169,8 +168,8 @@ Public Class ReportTests
         Sale(1, day, 99, 2D)
         Sale(1, day, 10, 3D, saleMode:=2)
         Sale(2, day, 10, 1D)
-        Dim query = "?op=1&viewreporttype=2&fromdate=" & Uri.EscapeDataString($"{{d '{day:yyyy-MM-dd}'}}") &
-                    "&todate=" & Uri.EscapeDataString($"{{d '{day:yyyy-MM-dd}'}}") & "&shopid=1&promotionid="
+        Dim literal = Uri.EscapeDataString($"{{d '{day:yyyy-MM-dd}'}}")
+        Dim query = "?op=1&viewreporttype=2&fromdate=" & literal & "&todate=" & literal & "&shopid=1&promotionid="
         Dim page = Open(query & "10")
         Assert.Contains("<table id=""tbCondition"" style=""display:none;"">", page)
         Assert.Equal("# ReceiptNo. Promo Ten S1 : Shop One 1) INV032024/000057 5.50 2) INV032024/000057 3.00 Sum Total 8.50 Grand Total 8.50", Text(page))
