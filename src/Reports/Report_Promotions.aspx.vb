@@ -367,16 +367,14 @@ Partial Class Reports_Report_Report_Promotions
     ''' month 3, year 2024 and id 57 give 103 -&gt; "03" and 1000057 -&gt; "000057", so
     ''' "INV032024/000057".
     ''' </summary>
-    Function GenReceiptNo(ByVal docHearder As String, ByVal receiptMonth As Integer, ByVal receiptYear As Integer, ByVal receiptId As Integer) As String
-        Dim strYear, strMonth, strNo, function_return_value As String
+    Function GenReceiptNo(ByVal docHeader As String, ByVal receiptMonth As Integer, ByVal receiptYear As Integer, ByVal receiptId As Integer) As String
+        Dim strYear, strMonth, strNo As String
         strMonth = (100 + receiptMonth).ToString
-        strYear = (receiptYear).ToString
+        strYear = receiptYear.ToString
         ' Adding 1000000 pads with zeros, and Right(...,6) keeps only six digits, so id 1234567
         ' becomes 2234567 and prints as "234567".
         strNo = (1000000 + receiptId).ToString
-        function_return_value = _
-        docHearder.ToString() & Right(strMonth, 2).ToString() & Right(strYear, 4).ToString() & "/" & Right(strNo, 6).ToString()
-        Return function_return_value
+        Return docHeader & Right(strMonth, 2) & Right(strYear, 4) & "/" & Right(strNo, 6)
     End Function
     ''' <summary>
     ''' Returns the tables PromoData and dtColumnDate (type 1) or PromoByBill and dtColumnDate (type
