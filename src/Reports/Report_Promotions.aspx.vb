@@ -76,7 +76,7 @@ Partial Class Reports_Report_Report_Promotions
         Dim dataRows(), dataRowCash() As DataRow
         Dim strFromDate, strData, strShop As String
         Dim dateF, dateT As Date
-        Dim [type] As Integer
+        Dim promotionId As Integer
 
         Dim strReportHeader As New StringBuilder
         dtData = New DataSet
@@ -89,11 +89,11 @@ Partial Class Reports_Report_Report_Promotions
         dtShop = New DataTable
         ' -1 means no promotion filter, 0 means only discounts with no matching price group, and a
         ' positive value means that one price group (see GetPromotionData).
-        [type] = -1
+        promotionId = -1
         strFromDate = ""
 
-        Dim strFrom, strTemp As String
-        Dim strPromotion = ""
+        Dim strShopID, strTemp As String
+        Dim strToDate = ""
         Dim strSaleMode As String
         strData = ""
         strShop = ""
@@ -106,7 +106,7 @@ Partial Class Reports_Report_Report_Promotions
         ' "fromdate" below read the same value.
         If Request.QueryString("fromDate") IsNot Nothing And Request.QueryString("todate") IsNot Nothing Then
             strFromDate = SafeDateLiteral(Request.QueryString("fromdate"))
-            strPromotion = SafeDateLiteral(Request.QueryString("toDate"))
+            strToDate = SafeDateLiteral(Request.QueryString("toDate"))
             strSaleMode = SafeIdList(Request.QueryString("SaleModeID"))
         Else
             strSaleMode = ""
@@ -123,9 +123,8 @@ Partial Class Reports_Report_Report_Promotions
                 If Rdo1_DdlDay.SelectedValue <= MaxDayofmonth Then
 
                     Dim d4 As New Date(Rdo1_DdlYear.SelectedValue, Rdo1_DdlMonth.SelectedValue(), Rdo1_DdlDay.SelectedValue)
-                    Dim d5 As New Date(Rdo1_DdlYear.SelectedValue, Rdo1_DdlMonth.SelectedValue(), Rdo1_DdlDay.SelectedValue)
                     strFromDate = Utilitys.FormatDate(d4)
-                    strPromotion = Utilitys.FormatDate(d5)
+                    strToDate = Utilitys.FormatDate(d4)
                 Else
                     Exit Sub
                 End If
@@ -136,7 +135,7 @@ Partial Class Reports_Report_Report_Promotions
                 ' d1.Day is always 1 here, so this steps back one day from the first of the next
                 ' month; for April, 1 May minus one day gives 30 April.
                 Dim d3 As Date = d2.AddDays(-1 * d1.Day)
-                strPromotion = Utilitys.FormatDate(d3)
+                strToDate = Utilitys.FormatDate(d3)
 
             ElseIf Rdo3.Checked = True Then
 
@@ -157,7 +156,7 @@ Partial Class Reports_Report_Report_Promotions
                     Dim d4 As New Date(Rdo3s_DdlYear.SelectedValue, Rdo3s_DdlMonth.SelectedValue(), Rdo3s_DdlDay.SelectedValue)
                     Dim d6 As New Date(Rdo3e_DdlYear.SelectedValue, Rdo3e_DdlMonth.SelectedValue(), Rdo3e_DdlDay.SelectedValue)
                     strFromDate = Utilitys.FormatDate(d4)
-                    strPromotion = Utilitys.FormatDate(d6)
+                    strToDate = Utilitys.FormatDate(d6)
                 Else
                     Exit Sub
                 End If
@@ -165,15 +164,15 @@ Partial Class Reports_Report_Report_Promotions
         End If
 
         If Request.QueryString("shopId") IsNot Nothing Then
-            strFrom = SafeIdList(Request.QueryString("shopid"))
+            strShopID = SafeIdList(Request.QueryString("shopid"))
         Else
-            strFrom = DdlProductLevel.SelectedValue
+            strShopID = DdlProductLevel.SelectedValue
         End If
 
         If Request.QueryString("promotionid") IsNot Nothing Then
-            [type] = CInt(Request.QueryString("promotionid"))
+            promotionId = CInt(Request.QueryString("promotionid"))
         Else
-            [type] = -1
+            promotionId = -1
         End If
 
         If Request.QueryString("viewreporttype") IsNot Nothing Then
@@ -181,7 +180,7 @@ Partial Class Reports_Report_Report_Promotions
         Else
             viewReportType = DdlViewReportType.SelectedValue
         End If
-        dtData = GetPromotionData(strFrom, strFromDate, strPromotion, [type], viewReportType, strSaleMode)
+        dtData = GetPromotionData(strShopID, strFromDate, strToDate, promotionId, viewReportType, strSaleMode)
 
         ' 1 means one row per sale date and 2 means one row per receipt; only these two values
         ' fill the row tables in GetPromotionData.
@@ -205,7 +204,7 @@ Partial Class Reports_Report_Report_Promotions
         strTemp = strTemp.Replace("d", "")
         strTemp = strTemp.Replace("'", "")
         dateF = Convert.ToDateTime(strTemp)
-        strTemp = strPromotion.Replace("{", "")
+        strTemp = strToDate.Replace("{", "")
         strTemp = strTemp.Replace("}", "")
         strTemp = strTemp.Replace("d", "")
         strTemp = strTemp.Replace("'", "")
@@ -329,8 +328,8 @@ Partial Class Reports_Report_Report_Promotions
         strReportHeader.Append("</table>")
 
         ' "0" is the All Shop value; for any other value the matching shop names head the report.
-        If strFrom <> "0" Then
-            reportHeader = reportHeader + GetShopName(strFrom) + "<br/>"
+        If strShopID <> "0" Then
+            reportHeader = reportHeader + GetShopName(strShopID) + "<br/>"
         End If
 
         ' Only month and year are shown, so a single-day report shows the same month on both sides
