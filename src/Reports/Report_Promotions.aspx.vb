@@ -4,7 +4,6 @@ Imports System.Web.UI.WebControls
 Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 Imports System.Text
-Imports System.Math
 Imports System.Globalization
 Imports CLRUtility
 
@@ -382,7 +381,7 @@ Partial Class Reports_Report_Report_Promotions
     ''' </summary>
     Public Function GetPromotionData(ByVal groupOfShopID As String, ByVal fromDate As String, ByVal toDate As String, ByVal promotionId As Integer, ByVal viewReportType As Integer, ByVal filterSaleModeID As String) As DataSet
         Dim strQ As String = ""
-        Dim dtdataByBill, dtPromo, dtScoreColumn, dtSumPromo, dtGrandTotal, dateShow As DataTable
+        Dim dtdataByBill, dtPromo, dtScoreColumn, dtSumPromo, dtGrandTotal As DataTable
         Dim ds As New DataSet
         Dim strWhere As String = ""
         dtdataByBill = New DataTable
@@ -390,7 +389,6 @@ Partial Class Reports_Report_Report_Promotions
         dtScoreColumn = New DataTable
         dtSumPromo = New DataTable
         dtGrandTotal = New DataTable
-        dateShow = New DataTable
         strWhere = ""
         ' groupOfShopID is a comma-separated id list and is inserted unquoted inside IN (...).
         If groupOfShopID <> "0" Then
