@@ -11,7 +11,7 @@ Partial Class Reports_Report_Report_Promotions
     Inherits System.Web.UI.Page
     Dim objDB As New CDBUtil
     Dim objCnn As New MySqlConnection()
-    Dim INVC As CultureInfo
+    Dim enUSCulture As CultureInfo
 
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -229,9 +229,9 @@ Partial Class Reports_Report_Report_Promotions
                 End If
             Next
             strReportHeader.Append("</tr>")
-            ' INVC is set only when the report has columns; the links above use it, and so does
-            ' the export file name.
-            INVC = New System.Globalization.CultureInfo("en-US")
+            ' enUSCulture is set only when the report has columns; the links below use it, and so
+            ' does the export file name.
+            enUSCulture = New CultureInfo("en-US")
             ' Shop sections follow GetShopInfo, so only shops with showinreport=1 and deleted=0
             ' get a section, while Grand Total sums every row the filters return.
             For j As Integer = 0 To dtShop.Rows.Count - 1
@@ -268,7 +268,7 @@ Partial Class Reports_Report_Report_Promotions
                                         ' Page_Load hide the conditions and render at once; the
                                         ' date is written in en-US yyyy-MM-dd so SafeDateLiteral
                                         ' keeps it whole.
-                                        strReportHeader.Append("<td style=""text-align:right;width:10%;"">&nbsp;<a href=""../Reports/Report_Promotions.aspx?op=1&viewreporttype=2&fromdate={d '" & saledate.ToString("yyyy-MM-dd", INVC) & "'}&todate={d '" & saledate.ToString("yyyy-MM-dd", INVC) & "'}&shopid=" & dtShop.Rows(j).Item("shopid") & "&promotionid=" & dtColumn.Rows(k).Item("pricegroupid") & """ target=""_blank"">" & Format(dataRowCash(0).Item("Discount"), "#,##0.00") & "</a></td>")
+                                        strReportHeader.Append("<td style=""text-align:right;width:10%;"">&nbsp;<a href=""../Reports/Report_Promotions.aspx?op=1&viewreporttype=2&fromdate={d '" & saledate.ToString("yyyy-MM-dd", enUSCulture) & "'}&todate={d '" & saledate.ToString("yyyy-MM-dd", enUSCulture) & "'}&shopid=" & dtShop.Rows(j).Item("shopid") & "&promotionid=" & dtColumn.Rows(k).Item("pricegroupid") & """ target=""_blank"">" & Format(dataRowCash(0).Item("Discount"), "#,##0.00") & "</a></td>")
                                     End If
                                 Else
                                     strReportHeader.Append("<td style=""text-align:right;width:10%;"">" & Format(0, "#,##0.00") & "&nbsp;</td>")
@@ -348,7 +348,7 @@ Partial Class Reports_Report_Report_Promotions
             Dim reportDate As Date
             reportDate = Date.Now
             Dim dateString As String
-            dateString = reportDate.ToString("yyyyMMdd", INVC)
+            dateString = reportDate.ToString("yyyyMMdd", enUSCulture)
             FileName = "SD_" & dateString & ".xls"
             Response.Clear()
             Response.ContentType = "application/text"
